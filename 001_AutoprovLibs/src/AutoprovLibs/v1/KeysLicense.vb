@@ -115,7 +115,7 @@ Namespace AutoprovLibs.v1
             listFld.Add(New SQL2.FieldValue("PhoneStatus", PhoneStatus))
             listFld.Add(New SQL2.FieldValue("CreatedDate", CreatedDate))
 
-            Return (SQL2.SaveRow(_dbTableLicenseCodes, listFld, "GUID", theGUID, False))
+            Return (SQL2.SaveRow(_dbTableLicenseCodesPhoneIds, listFld, "GUID", theGUID, False))
         End Function
 
         Public Function UnregisterTestPhones(ByVal licenseKey As String) As Boolean
