@@ -10,7 +10,7 @@ CREATE TABLE IF NOT EXISTS ninja_keys_license_codes (
     CustomerNumber2 VARCHAR(64),
     InvoiceNumber VARCHAR(64),
     SchemeGUID VARCHAR(64),
-    BrandID INT,
+    BrandID INT DEFAULT 0,
     ArticleGUID VARCHAR(64),
     Firstname VARCHAR(255),
     Lastname VARCHAR(255),
