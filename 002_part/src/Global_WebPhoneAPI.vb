@@ -1,0 +1,36 @@
+Imports System.Web
+
+Namespace Global_WebPhoneAPI
+
+    Public Class Handler
+        ''' <summary>
+        ''' A phone's licence request: cmd=register or cmd=unregister, with the phone's parameters as
+        ''' a poll sends them. The answer is the ResponseStatus's name.
+        ''' </summary>
+        Public Shared Sub HandleRequest()
+            Dim context As HttpContext = HttpContext.Current
+            Dim lic As HelpersAutoprov.XLicense.Lic = context.Application("AppVarName_License")
+            Global_pages.Poll.SetBrandParamSalts()
+            Dim qs As New HelpersAutoprov.IncomingParams.Poll(context.Request.QueryString, lic.saltKey)
+            Dim autoprov As New AutoprovLibs.v1.KeysLicense.Autoprovisioning
+            Dim status As HelpersAutoprov.Enums.ResponseStatus = HelpersAutoprov.Enums.ResponseStatus.NotSet
+
+            Select Case context.Request.QueryString("cmd")
+                Case "register"
+                    status = autoprov.CheckRegisterPhone(context.Request.QueryString("customer"), qs.LicenseKey, qs.LICID, qs.LICID_Left, "", False)
+                    If status = HelpersAutoprov.Enums.ResponseStatus.Phone_new_registeration_succeeded OrElse
+                       status = HelpersAutoprov.Enums.ResponseStatus.Phone_reregisteration_succeeded Then
+                        If Not autoprov.RegPhone(autoprov.GetJugglerKey(qs.LicenseKey, qs.LICID, qs.LICID_Left, ""), qs.LICID) Then
+                            status = HelpersAutoprov.Enums.ResponseStatus.NotSet
+                        End If
+                    End If
+                Case "unregister"
+                    status = autoprov.UnregisterPhone(qs.LicenseKey, qs.LICID, qs.LICID_Left, "")
+            End Select
+
+            context.Response.Write(status.ToString)
+            context.Response.End()
+        End Sub
+    End Class
+
+End Namespace
