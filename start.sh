@@ -15,21 +15,15 @@ for i in $(seq 1 60); do
 done
 mariadb-admin ping >/dev/null
 
-mariadb <<'SQL'
-CREATE DATABASE IF NOT EXISTS security;
-CREATE DATABASE IF NOT EXISTS security_primary;
-CREATE DATABASE IF NOT EXISTS security_backup;
-CREATE USER IF NOT EXISTS 'security'@'localhost' IDENTIFIED BY 'security';
-CREATE USER IF NOT EXISTS 'security'@'127.0.0.1' IDENTIFIED BY 'security';
-CREATE USER IF NOT EXISTS 'security'@'%' IDENTIFIED BY 'security';
-GRANT ALL PRIVILEGES ON security.* TO 'security'@'localhost', 'security'@'127.0.0.1', 'security'@'%';
-GRANT ALL PRIVILEGES ON security_primary.* TO 'security'@'localhost', 'security'@'127.0.0.1', 'security'@'%';
-GRANT ALL PRIVILEGES ON security_backup.* TO 'security'@'localhost', 'security'@'127.0.0.1', 'security'@'%';
-FLUSH PRIVILEGES;
-SQL
-mariadb security < "$ROOT/db/schema.sql"
-mariadb security_primary < "$ROOT/db/schema.sql"
-mariadb security_backup < "$ROOT/db/schema.sql"
+# security: the program's own; security_backup and security_fallback: the data of the servers that config.ini names;
+# security_primary: the stand-in primary server's own; security_test: the tests' scratch database.
+for db in security security_backup security_fallback security_primary security_test; do
+    mariadb -e "CREATE DATABASE IF NOT EXISTS $db;
+        CREATE USER IF NOT EXISTS 'security'@'localhost' IDENTIFIED BY 'security';
+        CREATE USER IF NOT EXISTS 'security'@'127.0.0.1' IDENTIFIED BY 'security';
+        GRANT ALL PRIVILEGES ON $db.* TO 'security'@'localhost', 'security'@'127.0.0.1';"
+    mariadb "$db" < "$ROOT/db/schema.sql"
+done
 
 # Working folder
 mkdir -p "$RUN/logs" "$RUN/nginx-tmp"
@@ -44,7 +38,7 @@ fi
 sed -e "s|@RUN@|$RUN|g" -e "s|@WEB@|$WEB|g" "$ROOT/settings/nginx.conf" > "$RUN/nginx.conf"
 
 # Stop what an earlier start left
-for p in fastcgi nginx; do
+for p in fastcgi nginx standins; do
     if [ -f "$RUN/$p.pid" ]; then
         pid="$(cat "$RUN/$p.pid")"
         if [ -n "$pid" ] && kill -0 "$pid" 2>/dev/null; then
@@ -59,8 +53,10 @@ for p in fastcgi nginx; do
     fi
 done
 
-# FastCGI server, run from the working folder
+# FastCGI server, run from the working folder, and the stand-in servers of stubs/Servers
 cd "$RUN"
+nohup mono "$ROOT/stubs/Servers/bin/Debug/net48/StandInServers.exe" >>"$RUN/logs/standins.log" 2>&1 &
+echo $! > "$RUN/standins.pid"
 nohup fastcgi-mono-server4 /applications=/:"$WEB" /socket=tcp:127.0.0.1:9000 >>"$RUN/logs/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 

@@ -107,3 +107,13 @@ CREATE TABLE IF NOT EXISTS ninja_license_log (
     Reason INT,
     CreatedDate DATETIME DEFAULT CURRENT_TIMESTAMP
 );
+
+CREATE TABLE IF NOT EXISTS ninja_auto_backups (
+    GUID VARCHAR(32) NOT NULL PRIMARY KEY,
+    ServerGUID VARCHAR(64),
+    Size INT,
+    NewDevices INT,
+    UpdatedDevices INT,
+    PurgedDevices INT,
+    CreatedDate DATETIME DEFAULT CURRENT_TIMESTAMP
+);

@@ -298,9 +298,10 @@ Public Class [Global]
                 Case BgTasks.SyncPhoneLicenses : callback = AddressOf CacheItemRemoved_SyncPhonesLicense
             End Select
 
+            ' The task runs on the thread pool, outside the lock that the cache holds while it calls back.
             System.Web.HttpRuntime.Cache.Insert(tag, seconds, Nothing,
                                                 DateTime.Now.AddSeconds(seconds), System.Web.Caching.Cache.NoSlidingExpiration,
-                                                CacheItemPriority.NotRemovable, callback)
+                                                CacheItemPriority.NotRemovable, Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub() callback(k, v, r)))
         End If
     End Sub
 
@@ -519,7 +520,7 @@ Public Class [Global]
                 For Each db As HelpersObnorelPublic.SQL2.DB_Connection In Application.Item("AppDbConnections")
                     If db.ServerID = o.ServerGUID Then
                         Try
-                            Session("SessDbConnectionIndex") = db.Index : Session("Session_PrimaryServer") = o
+                            HttpContext.Current.Session("SessDbConnectionIndex") = db.Index : HttpContext.Current.Session("Session_PrimaryServer") = o
                             If Queries2.ImportExport.ImportData(responsebytes, True, newDeviceCount, updatedDeviceCount, purgedDevicesCount) Then
                                 Queries2.ImportExport.SaveAutoBackup(responsebytes.Length, newDeviceCount, updatedDeviceCount, purgedDevicesCount)
                             End If
@@ -529,6 +530,7 @@ Public Class [Global]
                     End If
                 Next
             Next
+            HttpContext.Current.Session("SessDbConnectionIndex") = 0
 
         Catch ex As Exception
             System.Web.HttpContext.Current = Application.Item("Application_Context")

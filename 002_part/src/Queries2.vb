@@ -64,17 +64,77 @@ Namespace Queries2
         End Function
     End Class
 
+    ''' <summary>
+    ''' The licence data as a dump: the chosen tables in a DataSet, compressed.
+    ''' </summary>
     Public Class ImportExport
-        Public Shared Function ExportData(ByVal a As Boolean, ByVal b As Boolean, ByVal c As Boolean, ByVal d As Boolean) As Byte()
-            Return Nothing
+        Private Shared ReadOnly KeyFields As New Dictionary(Of String, String) From {
+            {"ninja_keys_license_codes", "GUID"}, {"ninja_keys_license_codes_phoneids", "GUID"},
+            {"ninja_keys_license_codes_params", "LicenseCodeGUID"}, {"xwcg_schemes", "GUID"}}
+        Private Const DevicesTable As String = "ninja_keys_license_codes_phoneids"
+
+        Public Shared Function ExportData(ByVal licenseCodes As Boolean, ByVal devices As Boolean, ByVal licenseParams As Boolean, ByVal schemes As Boolean) As Byte()
+            Dim ds As New DataSet("dump")
+            Dim wanted() As Boolean = {licenseCodes, devices, licenseParams, schemes}
+            For i As Integer = 0 To KeyFields.Count - 1
+                If wanted(i) Then
+                    Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(KeyFields.Keys(i), "", "")
+                    dt.TableName = KeyFields.Keys(i)
+                    ds.Tables.Add(dt)
+                End If
+            Next
+            Return Data.SerializeObject(Of DataSet)(ds, True, "")
         End Function
 
-        Public Shared Function ImportData(ByVal data As Byte(), ByVal a As Boolean, ByRef newDeviceCount As Integer, ByRef updatedDeviceCount As Integer, ByRef purgedDevicesCount As Integer) As Boolean
-            Return False
+        ''' <summary>
+        ''' Writes the dump's rows into the current connection, counting the devices (phone rows)
+        ''' that are new and updated and, with purgeDevices, deleting and counting those that the
+        ''' dump no longer holds.
+        ''' </summary>
+        Public Shared Function ImportData(ByVal data As Byte(), ByVal purgeDevices As Boolean, ByRef newDeviceCount As Integer, ByRef updatedDeviceCount As Integer, ByRef purgedDevicesCount As Integer) As Boolean
+            Dim ds As DataSet = HelpersObnorelPublic.Data.DeserializeObject(Of DataSet)(data, True, "")
+            Dim ret As Boolean = True
+            newDeviceCount = 0 : updatedDeviceCount = 0 : purgedDevicesCount = 0
+            For Each dt As DataTable In ds.Tables
+                Dim keyField As String = KeyFields(dt.TableName)
+                Dim keys As New ArrayList
+                For Each dr As DataRow In dt.Rows
+                    Dim flds As New List(Of SQL2.FieldValue)
+                    For Each col As DataColumn In dt.Columns
+                        If col.ColumnName <> keyField Then flds.Add(New SQL2.FieldValue(col.ColumnName, dr(col)))
+                    Next
+                    keys.Add(dr(keyField))
+                    If dt.TableName = DevicesTable Then
+                        If SQL2.SELECT_COUNT_FROM_TABLE(DevicesTable, "GUID=@guid", New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("guid", dr(keyField))}) > 0 Then
+                            updatedDeviceCount += 1
+                        Else
+                            newDeviceCount += 1
+                        End If
+                    End If
+                    ret = SQL2.SaveRow(dt.TableName, flds, keyField, dr(keyField), False) And ret
+                Next
+                If purgeDevices AndAlso dt.TableName = DevicesTable Then
+                    Dim where As String = If(keys.Count > 0, "GUID NOT IN (" & Common.ArrayToString(keys, ",", "'", "'") & ")", "")
+                    purgedDevicesCount = SQL2.SELECT_COUNT_FROM_TABLE(DevicesTable, where)
+                    If purgedDevicesCount > 0 Then ret = SQL2.ExecuteCommand("DELETE FROM " & DevicesTable & If(where > "", " WHERE " & where, "")) And ret
+                End If
+            Next
+            Return ret
         End Function
 
-        Public Shared Sub SaveAutoBackup(ByVal size As Integer, ByVal newDeviceCount As Integer, ByVal updatedDeviceCount As Integer, ByVal purgedDevicesCount As Integer)
-        End Sub
+        ''' <summary>
+        ''' Records an import from the primary server that Global keeps in Session("Session_PrimaryServer").
+        ''' </summary>
+        Public Shared Function SaveAutoBackup(ByVal size As Integer, ByVal newDeviceCount As Integer, ByVal updatedDeviceCount As Integer, ByVal purgedDevicesCount As Integer) As Boolean
+            Dim server As HelpersAutoprov.XLicense.LicPrimaryServer = System.Web.HttpContext.Current.Session("Session_PrimaryServer")
+            Dim flds As New List(Of SQL2.FieldValue)
+            flds.Add(New SQL2.FieldValue("ServerGUID", server.ServerGUID))
+            flds.Add(New SQL2.FieldValue("Size", size))
+            flds.Add(New SQL2.FieldValue("NewDevices", newDeviceCount))
+            flds.Add(New SQL2.FieldValue("UpdatedDevices", updatedDeviceCount))
+            flds.Add(New SQL2.FieldValue("PurgedDevices", purgedDevicesCount))
+            Return SQL2.SaveRow("ninja_auto_backups", flds, "GUID", Common.NewGUID(32), True)
+        End Function
     End Class
 
 End Namespace

@@ -35,9 +35,18 @@ Namespace HelpersAutoprov
                 Case "Application_AutoBackup" : app(name) = AutoprovLibs.v2.Config.GetConfig(force, 0).AutoBackup
                 Case "Application_AutoBackupTimer" : app(name) = AutoprovLibs.v2.Config.GetConfig(force, 0).AutoBackupTimer
                 Case "Application_PollCounterTimer" : app(name) = AutoprovLibs.v2.Config.GetConfig(force, 0).PollCounterTimer
-                Case "Application_Context" : app(name) = HttpContext.Current
+                Case "Application_Context" : app(name) = BackgroundContext()
             End Select
         End Sub
+
+        ''' <summary>
+        ''' The context that the background tasks run in: this request's address, and a session of its own.
+        ''' </summary>
+        Private Shared Function BackgroundContext() As HttpContext
+            Dim context As New HttpContext(New HttpRequest("", HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Path), ""), New HttpResponse(IO.TextWriter.Null))
+            SessionState.SessionStateUtility.AddHttpSessionStateToContext(context, New SessionState.HttpSessionStateContainer("", New SessionState.SessionStateItemCollection, Nothing, 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False))
+            Return context
+        End Function
 
         ''' <summary>
         ''' The database connections of config.ini: a section [dbN] a connection, N its index,

@@ -84,7 +84,14 @@ Namespace AutoprovLibs.v2.Structures
             PhoneLicensing
         End Enum
 
+        ''' <summary>
+        ''' One recorded phone row deletion as sent to the sync peer, and the peer's answer for it.
+        ''' </summary>
         Public Class SyncResult
+            Public GUID As String
+            Public LicenseKey As String
+            Public PhoneId As String
+            Public Success As Boolean
         End Class
     End Namespace
 
