@@ -178,6 +178,8 @@ Public Class WebTests
         Dim url As String = YodaUrl(key, NewPhone(key), scheme)
         Assert.Contains(ValidLine, Text(url))
         Dim h As System.Net.WebHeaderCollection = Nothing
+        ' The second gets nothing from the page's own check; the third is stopped before it with the empty page.
+        Assert.Equal("", System.Text.Encoding.UTF8.GetString(Fetch(url, h)))
         Dim again As String = System.Text.Encoding.UTF8.GetString(Fetch(url, h))
         Assert.Equal(EmptyPage, again)
         Assert.Equal("valid", h("melvarex_provisioning"))

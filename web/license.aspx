@@ -1,1 +1,1 @@
-<%@ Page Inherits="license" %>
+<%@ Page Inherits="license" AutoEventWireup="false" %>

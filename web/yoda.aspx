@@ -1,1 +1,1 @@
-<%@ Page Inherits="yoda" %>
+<%@ Page Inherits="yoda" AutoEventWireup="false" %>

@@ -241,7 +241,7 @@ Public Class [Global]
 
     End Sub
 
-    Private Sub Global_AcquireRequestState(sender As Object, e As EventArgs) Handles Me.AcquireRequestState
+    Private Sub Global_AcquireRequestState(sender As Object, e As EventArgs) Handles Me.PostAcquireRequestState
         Try
             Dim server_guid As String = Request.QueryString("server_guid")
             If server_guid > "" Then Session("Session_PrimaryServerGUID") = server_guid
