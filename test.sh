@@ -6,7 +6,7 @@ ROOT="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 cd "$ROOT"
 
 # Stop servers an earlier start left, then remove the working folder
-for p in fastcgi nginx; do
+for p in fastcgi nginx standins; do
     if [ -f run/$p.pid ]; then
         kill "$(cat run/$p.pid)" 2>/dev/null || true
     fi
