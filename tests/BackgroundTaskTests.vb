@@ -1,7 +1,7 @@
 ' Tests of the background tasks' parts and of the tasks as the started program runs them on its timers.
 Imports HelpersObnorelPublic
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class BackgroundTaskTests
     Private Const TestDb As String = "Server=127.0.0.1;Port=3306;Database=security_test;User ID=security;Password=security"
     Private Const PrimaryDb As String = "Server=127.0.0.1;Port=3306;Database=security_primary;User ID=security;Password=security"

@@ -37,14 +37,21 @@ Friend Module LibraryData
     End Function
 End Module
 
-<Collection("Library")>
-Public Class LibraryKeyTests
-    Private ReadOnly ap As KeysLicense.Autoprovisioning
+''' <summary>
+''' The library's tests run against the test database, through an Autoprovisioning as its callers make one.
+''' </summary>
+Public MustInherit Class LibraryTestBase
+    Protected ReadOnly ap As KeysLicense.Autoprovisioning
 
     Sub New()
         Db.Use()
         ap = New KeysLicense.Autoprovisioning
     End Sub
+End Class
+
+<Collection("Database")>
+Public Class LibraryKeyTests
+    Inherits LibraryTestBase
 
     <Fact>
     Public Sub GenerateLicenseKey_LayoutIsPrefixTrialDateAndRandom()
@@ -76,14 +83,9 @@ Public Class LibraryKeyTests
     End Sub
 End Class
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class LibraryLicenseCountTests
-    Private ReadOnly ap As KeysLicense.Autoprovisioning
-
-    Sub New()
-        Db.Use()
-        ap = New KeysLicense.Autoprovisioning
-    End Sub
+    Inherits LibraryTestBase
 
     <Fact>
     Public Sub SetJugglerKey_SavesFactorOneAndNoEndDate()
@@ -143,14 +145,9 @@ Public Class LibraryLicenseCountTests
     End Sub
 End Class
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class LibraryPhoneRowTests
-    Private ReadOnly ap As KeysLicense.Autoprovisioning
-
-    Sub New()
-        Db.Use()
-        ap = New KeysLicense.Autoprovisioning
-    End Sub
+    Inherits LibraryTestBase
 
     <Fact>
     Public Sub GetJugglerKey_RemovesOlderDuplicateAndRecordsIt()
@@ -208,14 +205,9 @@ Public Class LibraryPhoneRowTests
     End Sub
 End Class
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class LibraryLicidTests
-    Private ReadOnly ap As KeysLicense.Autoprovisioning
-
-    Sub New()
-        Db.Use()
-        ap = New KeysLicense.Autoprovisioning
-    End Sub
+    Inherits LibraryTestBase
 
     <Fact>
     Public Sub ParseLICID_SplitsFirmwareSuffix()
@@ -264,7 +256,7 @@ Public Class LibraryLicidTests
     End Sub
 End Class
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class LibraryNinjaToolsTests
     Sub New()
         Db.Use()
@@ -315,7 +307,7 @@ Public Class LibraryNinjaToolsTests
     End Sub
 End Class
 
-<Collection("Library")>
+<Collection("Database")>
 Public Class LibraryPollTests
     Private ReadOnly scheme As String = "scheme-" & HelpersObnorelPublic.Common.NewGUID(16)
 

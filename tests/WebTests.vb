@@ -1,6 +1,7 @@
 ' Tests of the web program over HTTP, as a phone or client would call it (the program must run at Base).
 Imports HelpersAutoprov.Enums
 
+<Collection("Database")>
 Public Class WebTests
     Private Const Base As String = "http://127.0.0.1:8080/"
     Private Const Salt As String = "1b4ad3abca9c448da6b52dd8e527148f"
