@@ -118,7 +118,7 @@ Public Class [Global]
                     http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .pathAndQuery = reqPathAndQuery})
                 End If
             End If
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 
         End Try
 
@@ -167,7 +167,7 @@ Public Class [Global]
                 Exit Sub
             End If
 
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 
         End Try
 
@@ -278,6 +278,8 @@ Public Class [Global]
 
 #Region "Background Tasks"
 
+    Private Shared ReadOnly BgTasksLock As New Object
+
     Private Enum BgTasks
         MasterLicenseOnlineCheck
         DbBackup
@@ -298,10 +300,14 @@ Public Class [Global]
                 Case BgTasks.SyncPhoneLicenses : callback = AddressOf CacheItemRemoved_SyncPhonesLicense
             End Select
 
-            ' The task runs on the thread pool, outside the lock that the cache holds while it calls back.
+            ' The tasks run one at a time on the thread pool, outside the lock that the cache holds while it calls back.
             System.Web.HttpRuntime.Cache.Insert(tag, seconds, Nothing,
                                                 DateTime.Now.AddSeconds(seconds), System.Web.Caching.Cache.NoSlidingExpiration,
-                                                CacheItemPriority.NotRemovable, Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub() callback(k, v, r)))
+                                                CacheItemPriority.NotRemovable, Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                                                                                                         SyncLock BgTasksLock
+                                                                                                                                             callback(k, v, r)
+                                                                                                                                         End SyncLock
+                                                                                                                                     End Sub))
         End If
     End Sub
 
