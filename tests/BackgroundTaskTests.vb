@@ -20,16 +20,11 @@ Public Class BackgroundTaskTests
     End Function
 
     ''' <summary>
-    ''' Waits up to the given seconds for the condition, asking again each second after a request to
-    ''' the program: Mono's cache runs the expired timers' tasks when the program is used.
+    ''' Waits up to the given seconds for the condition, asking again each second.
     ''' </summary>
     Private Shared Function Eventually(ByVal seconds As Integer, ByVal condition As Func(Of Boolean)) As Boolean
         For i As Integer = 1 To seconds
             If condition() Then Return True
-            Try
-                System.Net.WebRequest.Create("http://127.0.0.1:8080/index.aspx?n=" & Common.NewGUID(32)).GetResponse().Close()
-            Catch ex As System.Net.WebException
-            End Try
             Threading.Thread.Sleep(1000)
         Next
         Return condition()
@@ -81,6 +76,12 @@ Public Class BackgroundTaskTests
         Dim key As String = "BGS" & Common.NewGUID(12)
         Assert.True(HelpersAutoprov.Queries.Sync.SetLicensePhoneIdDeleteS(key, New List(Of AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey.JugglerKeyPhoneID) From {
             New AutoprovLibs.v1.KeysLicense.Autoprovisioning.JugglerKey.JugglerKeyPhoneID With {.GUID = Common.NewGUID(32), .PhoneID = "BG-PHONE"}}))
+
+        ' One page that gets through the pipeline starts the timers; the tasks then run on their own.
+        Try
+            System.Net.WebRequest.Create("http://127.0.0.1:8080/index.aspx?n=" & Common.NewGUID(32)).GetResponse().Close()
+        Catch ex As System.Net.WebException
+        End Try
 
         ' The master licence server refuses the customer: the licence file is rewritten in demo mode.
         Assert.True(Eventually(60, Function() IO.File.ReadAllText(IO.Path.Combine(RunFolder, "license.xml")).Contains("<forceIsDemo>true</forceIsDemo>")))

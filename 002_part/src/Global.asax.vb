@@ -308,6 +308,8 @@ Public Class [Global]
                                                                                                                                              callback(k, v, r)
                                                                                                                                          End SyncLock
                                                                                                                                      End Sub))
+            ' Mono's cache can leave its expiry timer off after one expiry: a read past the expiry removes the item all the same.
+            Threading.Tasks.Task.Delay((seconds + 1) * 1000).ContinueWith(Sub(t) System.Web.HttpRuntime.Cache.Get(tag))
         End If
     End Sub
 
