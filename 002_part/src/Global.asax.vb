@@ -300,17 +300,21 @@ Public Class [Global]
                 Case BgTasks.SyncPhoneLicenses : callback = AddressOf CacheItemRemoved_SyncPhonesLicense
             End Select
 
-            ' The tasks run one at a time on the thread pool, outside the lock that the cache holds while it calls back.
             System.Web.HttpRuntime.Cache.Insert(tag, seconds, Nothing,
                                                 DateTime.Now.AddSeconds(seconds), System.Web.Caching.Cache.NoSlidingExpiration,
-                                                CacheItemPriority.NotRemovable, Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub()
-                                                                                                                                         SyncLock BgTasksLock
-                                                                                                                                             callback(k, v, r)
-                                                                                                                                         End SyncLock
-                                                                                                                                     End Sub))
+                                                CacheItemPriority.NotRemovable, Sub(k, v, r) Threading.ThreadPool.QueueUserWorkItem(Sub() RunBgTask(callback, k, v, r)))
             ' Mono's cache can leave its expiry timer off after one expiry: a read past the expiry removes the item all the same.
             Threading.Tasks.Task.Delay((seconds + 1) * 1000).ContinueWith(Sub(t) System.Web.HttpRuntime.Cache.Get(tag))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The tasks run one at a time on the thread pool, outside the lock that the cache holds while it calls back.
+    ''' </summary>
+    Private Shared Sub RunBgTask(callback As CacheItemRemovedCallback, key As String, value As Object, reason As CacheItemRemovedReason)
+        SyncLock BgTasksLock
+            callback(key, value, reason)
+        End SyncLock
     End Sub
 
     Private Sub CacheItemRemoved_MasterLicenseOnlineCheck(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
