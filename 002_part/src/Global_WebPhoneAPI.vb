@@ -9,9 +9,7 @@ Namespace Global_WebPhoneAPI
         ''' </summary>
         Public Shared Sub HandleRequest()
             Dim context As HttpContext = HttpContext.Current
-            Dim lic As HelpersAutoprov.XLicense.Lic = context.Application("AppVarName_License")
-            Global_pages.Poll.SetBrandParamSalts()
-            Dim qs As New HelpersAutoprov.IncomingParams.Poll(context.Request.QueryString, lic.saltKey)
+            Dim qs As HelpersAutoprov.IncomingParams.Poll = Global_pages.Poll.ReadPhoneParams()
             Dim autoprov As New AutoprovLibs.v1.KeysLicense.Autoprovisioning
             Dim status As HelpersAutoprov.Enums.ResponseStatus = HelpersAutoprov.Enums.ResponseStatus.NotSet
 

@@ -3,25 +3,28 @@ Imports System.Web
 Namespace Global_pages
 
     Public Class Poll
+        Friend Const EmptyPage As String = "<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>"
+
         ''' <summary>
-        ''' The brand salt list that IncomingParams.Poll reads from Application state.
+        ''' The phone's parameters of the query, read with the licence's salt after the brand salt list
+        ''' that IncomingParams.Poll reads from Application state is put there.
         ''' </summary>
-        Friend Shared Sub SetBrandParamSalts()
+        Friend Shared Function ReadPhoneParams() As HelpersAutoprov.IncomingParams.Poll
             Dim salts As New List(Of AutoprovLibs.v2.Structures.BrandParamSalt)
             For Each dr As DataRow In HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE("ninja_brand_salts", "", "").Rows
                 salts.Add(New AutoprovLibs.v2.Structures.BrandParamSalt With {.SchemeGUID = dr("SchemeGUID"), .SaltKey = dr("SaltKey")})
             Next
             HttpContext.Current.Application("AppVarName_BrandParamSalts") = salts
-        End Sub
+            Dim lic As HelpersAutoprov.XLicense.Lic = HttpContext.Current.Application("AppVarName_License")
+            Return New HelpersAutoprov.IncomingParams.Poll(HttpContext.Current.Request.QueryString, lic.saltKey)
+        End Function
 
         ''' <summary>
         ''' A phone's poll: its validation and, for a registered phone of an active key, its parameters.
         ''' </summary>
         Public Shared Sub ResponsePage()
             Dim context As HttpContext = HttpContext.Current
-            Dim lic As HelpersAutoprov.XLicense.Lic = context.Application("AppVarName_License")
-            SetBrandParamSalts()
-            Dim qs As New HelpersAutoprov.IncomingParams.Poll(context.Request.QueryString, lic.saltKey)
+            Dim qs As HelpersAutoprov.IncomingParams.Poll = ReadPhoneParams()
 
             Dim jkKey = New AutoprovLibs.v1.KeysLicense.Autoprovisioning().GetJugglerKey(qs.LicenseKey, qs.SchemeGUID, "")
             Dim status As HelpersAutoprov.Enums.PhoneStatus = HelpersAutoprov.LICID.GetPhoneStatus(jkKey, qs.LICID, qs.LICID_Left, "", True)
@@ -50,7 +53,7 @@ Namespace Global_pages
         Public Shared Sub ResponsePage()
             With HttpContext.Current.Response
                 .Headers.Add("melvarex_provisioning", "valid")
-                .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
+                .Write(Poll.EmptyPage)
                 .End()
             End With
         End Sub
@@ -69,7 +72,7 @@ Namespace Global_pages
                 HelpersObnorelPublic.HTTP.ReadFromURL(statusCode, url & If(url.Contains("?"), "&", "?") & context.Request.Url.Query.TrimStart("?"c), 20)
             End If
             With context.Response
-                .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
+                .Write(Poll.EmptyPage)
                 .End()
             End With
         End Sub
