@@ -85,7 +85,7 @@ Public Class BackgroundTaskTests
 
         ' The master licence server refuses the customer: the licence file is rewritten in demo mode.
         Assert.True(Eventually(60, Function() IO.File.ReadAllText(IO.Path.Combine(RunFolder, "license.xml")).Contains("<forceIsDemo>true</forceIsDemo>")))
-        ' The primary server's dump is imported into the connection of its ServerID.
+        ' The primary server's dump is imported into the connection of its ServerID, after a primary server that does not answer.
         SQL2.ConnectionString = BackupDb
         Assert.True(Eventually(60, Function() SQL2.SELECT_COUNT_FROM_TABLE("ninja_keys_license_codes_phoneids", "GUID=@g", LibraryData.Pars("g", imported)) = 1))
         Assert.True(SQL2.SELECT_COUNT_FROM_TABLE("ninja_auto_backups", "ServerGUID='32b2798c19234957a66378a01298c293'") > 0)

@@ -528,7 +528,7 @@ Public Class [Global]
 
                 Dim errStr As String = ""
                 Dim responsebytes As Byte() = HelpersObnorelPublic.HTTP.RequestBytes(url, "", "", "", 240, errStr)
-                Dim i As Integer = IIf(responsebytes Is Nothing, "null", responsebytes.Length)
+                Dim i As Integer = If(responsebytes Is Nothing, 0, responsebytes.Length)
                 For Each db As HelpersObnorelPublic.SQL2.DB_Connection In Application.Item("AppDbConnections")
                     If db.ServerID = o.ServerGUID Then
                         Try
