@@ -80,44 +80,46 @@ Public Class [Global]
         Dim http_incoming_requests As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests")
 
         Try
-            Dim timestamp As Long = DateAndTime.Now.Ticks / TimeSpan.TicksPerSecond
-            http_incoming_requests.RemoveAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.timestamp < timestamp - 60))
+            SyncLock http_incoming_requests
+                Dim timestamp As Long = DateAndTime.Now.Ticks / TimeSpan.TicksPerSecond
+                http_incoming_requests.RemoveAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.timestamp < timestamp - 60))
 
-            If reqPath.EndsWith("license.aspx", StringComparison.InvariantCultureIgnoreCase) Or
-                reqPath.EndsWith("license2.aspx", StringComparison.InvariantCultureIgnoreCase) Or
-                reqPath.EndsWith("yoda.aspx", StringComparison.InvariantCultureIgnoreCase) Then
-                Dim [set] As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) = http_incoming_requests.FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
-                If [set].Count > 0 AndAlso [set].Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)) Is Nothing Then
-                    With HttpContext.Current.Response
-                        .Headers.Add("melvarex_provisioning", "valid")
-                        .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
-                        .End()
-                    End With
-                    Exit Sub
-                End If
-                '--- TOO METY REQUESMMMMTS ON HEAD ----------------------
-                If [set].FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)).Count > 1 Then
-                    With HttpContext.Current.Response
-                        .Headers.Add("melvarex_provisioning", "valid")
-                        .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
-                        .End()
-                    End With
-                    Exit Sub
-                End If
-                http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .uri = reqLPPath, .pathAndQuery = reqPathAndQuery})
-            Else
-                Dim tmp1 As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest = http_incoming_requests.Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
-                If Not tmp1 Is Nothing Then
-                    With HttpContext.Current.Response
-                        .StatusCode = 200
-                        .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
-                        .End()
-                    End With
-                    Exit Sub
+                If reqPath.EndsWith("license.aspx", StringComparison.InvariantCultureIgnoreCase) Or
+                    reqPath.EndsWith("license2.aspx", StringComparison.InvariantCultureIgnoreCase) Or
+                    reqPath.EndsWith("yoda.aspx", StringComparison.InvariantCultureIgnoreCase) Then
+                    Dim [set] As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) = http_incoming_requests.FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
+                    If [set].Count > 0 AndAlso [set].Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)) Is Nothing Then
+                        With HttpContext.Current.Response
+                            .Headers.Add("melvarex_provisioning", "valid")
+                            .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
+                            .End()
+                        End With
+                        Exit Sub
+                    End If
+                    '--- TOO METY REQUESMMMMTS ON HEAD ----------------------
+                    If [set].FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)).Count > 1 Then
+                        With HttpContext.Current.Response
+                            .Headers.Add("melvarex_provisioning", "valid")
+                            .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
+                            .End()
+                        End With
+                        Exit Sub
+                    End If
+                    http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .uri = reqLPPath, .pathAndQuery = reqPathAndQuery})
                 Else
-                    http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .pathAndQuery = reqPathAndQuery})
+                    Dim tmp1 As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest = http_incoming_requests.Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
+                    If Not tmp1 Is Nothing Then
+                        With HttpContext.Current.Response
+                            .StatusCode = 200
+                            .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
+                            .End()
+                        End With
+                        Exit Sub
+                    Else
+                        http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .pathAndQuery = reqPathAndQuery})
+                    End If
                 End If
-            End If
+            End SyncLock
         Catch ex As Exception When Not TypeOf ex Is Threading.ThreadAbortException
 
         End Try
@@ -132,7 +134,10 @@ Public Class [Global]
                     Dim newtoken As String = "_" + HelpersObnorelPublic.Common.NewGUID(32)
 
                     Dim tokens As List(Of AutoprovLibs.v2.Structures.Application.Token) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
-                    tokens.Add(New AutoprovLibs.v2.Structures.Application.Token() With {.token = newtoken, .timestamp = DateAndTime.Now.Ticks})
+                    SyncLock tokens
+                        tokens.RemoveAll(Function(x As AutoprovLibs.v2.Structures.Application.Token) (x.timestamp < DateAndTime.Now.AddSeconds(-10).Ticks))
+                        tokens.Add(New AutoprovLibs.v2.Structures.Application.Token() With {.token = newtoken, .timestamp = DateAndTime.Now.Ticks})
+                    End SyncLock
 
                     Dim sha_pwd_for_token As String = HelpersObnorelPublic.Crypt.SHA.GenerateSHAString("YOUR_TOKEN_SECRET", HelpersObnorelPublic.Crypt.SHA.SHALength.SHA256)
                     Dim key As String = sha_pwd_for_token.Substring(0, 32)
@@ -144,13 +149,21 @@ Public Class [Global]
 
                 ElseIf cmd = "ShowBufferHttpIncomingRequests" And Not String.IsNullOrEmpty(aToken) Then
                     Dim tokens As List(Of AutoprovLibs.v2.Structures.Application.Token) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
-                    Dim tokenExists As Boolean = tokens.Find(Function(x As AutoprovLibs.v2.Structures.Application.Token) (x.token = aToken And x.timestamp > DateAndTime.Now.AddSeconds(-10).Ticks)) IsNot Nothing
+                    Dim tokenExists As Boolean
+                    SyncLock tokens
+                        tokenExists = tokens.Find(Function(x As AutoprovLibs.v2.Structures.Application.Token) (x.token = aToken And x.timestamp > DateAndTime.Now.AddSeconds(-10).Ticks)) IsNot Nothing
+                    End SyncLock
 
                     If tokenExists Then
                         ' remove used tokens too
-                        tokens.RemoveAll(Function(x As AutoprovLibs.v2.Structures.Application.Token) (x.token = aToken))
+                        SyncLock tokens
+                            tokens.RemoveAll(Function(x As AutoprovLibs.v2.Structures.Application.Token) (x.token = aToken))
+                        End SyncLock
 
-                        Dim bData As Byte() = HelpersObnorelPublic.Data.SerializeList(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)(http_incoming_requests, False, "")
+                        Dim bData As Byte()
+                        SyncLock http_incoming_requests
+                            bData = HelpersObnorelPublic.Data.SerializeList(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)(http_incoming_requests, False, "")
+                        End SyncLock
 
                         Dim sha_pwd_for_token As String = HelpersObnorelPublic.Crypt.SHA.GenerateSHAString("YOUR_TOKEN_SECRET" & aToken, HelpersObnorelPublic.Crypt.SHA.SHALength.SHA256)
                         Dim key As String = sha_pwd_for_token.Substring(0, 32)
