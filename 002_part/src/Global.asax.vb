@@ -581,13 +581,14 @@ Public Class [Global]
 
                     Dim e_ex As System.Exception = Nothing
                     HelpersObnorelPublic.InOut.WriteTextData(fName, xml, e_ex)
+                    If e_ex IsNot Nothing Then HelpersAutoprov.Log.WriteLog("Global.asax_SyncPhoneLicenses()", e_ex.Message)
                 Catch ex As Exception
-
+                    HelpersAutoprov.Log.WriteLog("Global.asax_SyncPhoneLicenses()", ex.Message)
                 End Try
             End If
 
         Catch ex As Exception
-
+            HelpersAutoprov.Log.WriteLog("Global.asax_SyncPhoneLicenses()", ex.Message)
         End Try
     End Sub
 
