@@ -10,7 +10,6 @@ using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;
 using System.Collections.Generic;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using HelpersAutoprov;
 using AutoprovConsts;
 
@@ -33,10 +32,10 @@ public class yoda : System.Web.UI.Page {
         try
         {
             var g = (List<AutoprovLibs.v2.Structures.Application.HttpIncomingRequest>)HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests_Page");
-            var timestamp = (long)(Math.Round(DateAndTime.Now.Ticks / 10000000.0));
+            var timestamp = (long)Math.Round(DateAndTime.Now.Ticks / (double)TimeSpan.TicksPerSecond);
             g.RemoveAll((x) => (x.timestamp) < (timestamp - 60));
             var pathAndQuery = this.Request.Path + this.Request.Url.Query;
-            var item = g.Find((x) => Operators.CompareString(x.pathAndQuery, pathAndQuery, false) == 0 && (x.timestamp) > (timestamp - 3));
+            var item = g.Find((x) => x.pathAndQuery == pathAndQuery && (x.timestamp) > (timestamp - 3));
             if (item == null)
             {
                 g.Add(new AutoprovLibs.v2.Structures.Application.HttpIncomingRequest { timestamp = timestamp, pathAndQuery = pathAndQuery });
@@ -46,49 +45,38 @@ public class yoda : System.Web.UI.Page {
             }
         } catch (Exception ex1)
         {
-            ProjectData.SetProjectError(ex1);
             for (Exception ex = ex1; ex != null; ex = ex.InnerException)
             {
                 this.Response.Write("<br><br>" + ex.Message);
             }
-
-            ProjectData.ClearProjectError();
         }
-        string licenseKey;
-        licenseKey = "";
-        HelpersAutoprov.Enums.ResponseValidateStatus validateStatus;
-        validateStatus = HelpersAutoprov.Enums.ResponseValidateStatus.Valid;
-        AutoprovConsts.ErrorTypes curError;
-        curError = AutoprovConsts.ErrorTypes.General;
-        HelpersAutoprov.Enums.RegUnregReason regUnregReason;
-        regUnregReason = HelpersAutoprov.Enums.RegUnregReason.Unknown;
-        string licenseKeyCUSTOMER;
-        licenseKeyCUSTOMER = "";
-        DateTime licenseDate;
-        licenseDate = new DateTime(1899, 12, 31);
-        QueryString QS;
-        QS = new QueryString();
-        if (Operators.CompareString(QS.SchemeGUID, "", false) == 0)
+        string licenseKey = "";
+        HelpersAutoprov.Enums.ResponseValidateStatus validateStatus = HelpersAutoprov.Enums.ResponseValidateStatus.Valid;
+        AutoprovConsts.ErrorTypes curError = AutoprovConsts.ErrorTypes.General;
+        HelpersAutoprov.Enums.RegUnregReason regUnregReason = HelpersAutoprov.Enums.RegUnregReason.Unknown;
+        string licenseKeyCUSTOMER = "";
+        DateTime licenseDate = new DateTime(1899, 12, 31);
+        QueryString QS = new QueryString();
+        if (QS.SchemeGUID == "")
         {
             curError = ErrorTypes.Mandatory_TagStr;
             regUnregReason = Enums.RegUnregReason.QS_SchemeGUID_Not_Sent;
-        } else if (Operators.CompareString(QS.LICID, "", false) == 0)
+        } else if (QS.LICID == "")
         {
             curError = ErrorTypes.Mandatory_LICID;
             regUnregReason = Enums.RegUnregReason.QS_LICID_Not_Sent;
-        } else if (Operators.CompareString(QS.LicenseKey, "", false) == 0)
+        } else if (QS.LicenseKey == "")
         {
             curError = ErrorTypes.Mandatory_AID;
             regUnregReason = Enums.RegUnregReason.QS_LicenseKey_Not_Sent;
         }
-        string schemeDescription;
-        schemeDescription = "";
+        string schemeDescription = "";
         if (curError == AutoprovConsts.ErrorTypes.General)
         {
             //LOAD SCHEME
             var theScheme = new AutoprovLibs.v2.Structures.DB.Scheme(Queries2.XWCG.getScheme(QS.SchemeGUID));
             schemeDescription = theScheme.Description;
-            if (Operators.CompareString(theScheme.GUID, "", false) == 0)
+            if (theScheme.GUID == "")
             {
                 validateStatus = Enums.ResponseValidateStatus.Invalid;
                 curError = ErrorTypes.TAGSTR_Invalid;
@@ -104,23 +92,23 @@ public class yoda : System.Web.UI.Page {
         {
             //load key;
             var TableLicenseKeys = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicenseKeys);
-            var TableManufaturers = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Manufacturers);
+            var TableManufacturers = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.Manufacturers);
             var TableLicenseBatches = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.LicenseBatches);
-            var licenseKeys = new AutoprovLibs.v1.KeysLicense(0, "YOUR_REGISTRATION_KEY", TableLicenseKeys, TableManufaturers, TableLicenseBatches);
-            var licesenKeyPars = new AutoprovLibs.v1.KeysLicense.Autoprovisioning();
-            var jkKey = licesenKeyPars.GetJugglerKey(QS.LicenseKey, QS.SchemeGUID, "");
+            var licenseKeys = new AutoprovLibs.v1.KeysLicense(0, "YOUR_REGISTRATION_KEY", TableLicenseKeys, TableManufacturers, TableLicenseBatches);
+            var licenseKeyPars = new AutoprovLibs.v1.KeysLicense.Autoprovisioning();
+            var jkKey = licenseKeyPars.GetJugglerKey(QS.LicenseKey, QS.SchemeGUID, "");
             licenseKeyCUSTOMER = jkKey.LicenseKey;
-            if (Operators.CompareString(jkKey.LicenseKey, "", false) == 0)
+            if (jkKey.LicenseKey == "")
             {
                 validateStatus = Enums.ResponseValidateStatus.Invalid;
                 curError = ErrorTypes.AID_NotFound;
                 regUnregReason = Enums.RegUnregReason.Invalid_QS_LICID_CUSTOMER;
-            } else if (Operators.CompareString(jkKey.SchemeGUID, QS.SchemeGUID, false) != 0)
+            } else if (jkKey.SchemeGUID != QS.SchemeGUID)
             {
                 validateStatus = Enums.ResponseValidateStatus.Invalid;
                 curError = ErrorTypes.AID_InvalidForThisTAGSTR;
                 regUnregReason = Enums.RegUnregReason.Phone_NotDefinedForThisScheme;
-            } else if ((!jkKey.IsActive))
+            } else if (!jkKey.IsActive)
             {
                 validateStatus = Enums.ResponseValidateStatus.Invalid;
                 curError = ErrorTypes.AID_Inactive;
@@ -157,10 +145,10 @@ public class yoda : System.Web.UI.Page {
             }
         }
         var aprPars = new List<PhoneParams.AprParam>();
-        if (Operators.CompareString(QS.SchemeGUID, "b45c9d00c8b7478083eb4c58fb73e6bf", false) == 0)
+        if (QS.SchemeGUID == "b45c9d00c8b7478083eb4c58fb73e6bf")
         {
             aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ComputerID", QS.LICID));
-            aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ValidateStatus", Conversions.ToString((int)validateStatus)));
+            aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ValidateStatus", ((int)validateStatus).ToString()));
             if (licenseDate.Year > 1899)
             {
                 aprPars.Add(new PhoneParams.AprParam("\\License\\CreatedAt", Strings.Format(licenseDate, "yyyy-MM-ddTHH-mm-ss")));
@@ -168,9 +156,9 @@ public class yoda : System.Web.UI.Page {
         } else
         {
             aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ComputerID", QS.LICID));
-            aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ValidateStatus", Conversions.ToString((int)validateStatus)));
+            aprPars.Add(new PhoneParams.AprParam("\\Response\\Validation\\ValidateStatus", ((int)validateStatus).ToString()));
         }
-        if (Operators.CompareString(licenseKeyCUSTOMER, "", false) > 0 & ((int)regUnregReason > 0))
+        if (licenseKeyCUSTOMER != "" & ((int)regUnregReason > 0))
         {
             Queries2.NinjaLicensing.AddLicenseLog(licenseKeyCUSTOMER, QS.LICID, QS.VersionID, Enums.PhoneStatus.LICIDExchanged, regUnregReason);
             if (AutoprovLibs.v2.Config.GetConfig(false, 0).LogLicenseValidation)
@@ -192,12 +180,12 @@ public class yoda : System.Web.UI.Page {
             HelpersAutoprov.Log.LicenseCheckYoda(strLOG.ToString());
         }
         string aprParams = PhoneParams.SerializeAprParams(aprPars);
-        var apr = GenarateAPR(ref licenseKey, QS, aprParams);
+        var apr = GenerateAPR(ref licenseKey, QS, aprParams);
         // save this license validation result into scheme history
-        if (Operators.CompareString(QS.SchemeGUID, "", false) > 0)
+        if (QS.SchemeGUID != "")
         {
             Queries2.NinjaLicensing.UpdateSoftwareVersion(QS.LicenseKey, QS.LICID, QS.VersionID, QS.LocalIP, QS.WindowsUser);
-            Queries2.XWCG.addLog(QS.SchemeGUID, "", QS.LICID, Conversions.ToString(QS.LangCode), QS.LicenseKey, QS.VersionID, QS.WindowsUser, QS.LocalIP, "", QS.User, "", "", "", "", curError, aprParams);
+            Queries2.XWCG.addLog(QS.SchemeGUID, "", QS.LICID, QS.LangCode.ToString(), QS.LicenseKey, QS.VersionID, QS.WindowsUser, QS.LocalIP, "", QS.User, "", "", "", "", curError, aprParams);
         }
         //LOG
         if ((int)curError > 0)
@@ -216,22 +204,17 @@ public class yoda : System.Web.UI.Page {
                 this.WriteLogs();
             } catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exc;
-                exc = ex;
-                string message;
-                message = "";
-                while ((exc != null))
+                Exception exc = ex;
+                string message = "";
+                while (exc != null)
                 {
                     message = (message + exc.Message);
                     message = (message + Environment.NewLine);
                     exc = exc.InnerException;
                 }
 
-                string path;
-                path = string.Format("C:\\NinjaAutoprovAppData\\logs\\Licensing\\yoda_{0:yyyy-MM-dd}.log", DateAndTime.Now);
+                string path = string.Format("C:\\NinjaAutoprovAppData\\logs\\Licensing\\yoda_{0:yyyy-MM-dd}.log", DateAndTime.Now);
                 HelpersObnorelPublic.Log.WriteLine(path, "yoda.aspx", message);
-                ProjectData.ClearProjectError();
             }
         }
         //COMPOSE RESPONSE
@@ -240,7 +223,7 @@ public class yoda : System.Web.UI.Page {
 
     private string DisplayQS(QueryString QS) {
         var result = new StringBuilder();
-        var Row = ("<tr><td>{0}</td><td>{1}</td></tr>");
+        var Row = "<tr><td>{0}</td><td>{1}</td></tr>";
         result.Append("<table border='1'>");
         result.AppendFormat(Row, "Param name", "Value");
         result.AppendFormat(Row, "salt", QS.SaltKey);
@@ -256,10 +239,10 @@ public class yoda : System.Web.UI.Page {
         return result.ToString();
     }
 
-    private byte[] GenarateAPR(ref string err, QueryString QS, string aprParams) {
+    private byte[] GenerateAPR(ref string err, QueryString QS, string aprParams) {
         int i = 0;
         var deviceTemplatePath = "c:\\xwcg\\Validation_template.apr";
-        var saltKey = Conversions.ToString(Interaction.IIf(QS.SetSaltKeyInResponse, QS.SaltKey, ""));
+        var saltKey = QS.SetSaltKeyInResponse ? QS.SaltKey : "";
         var result = HelpersNinjaTools.GenerateKeyBuffer(ref err, ref i, deviceTemplatePath, aprParams, saltKey);
         return result;
     }
@@ -306,7 +289,7 @@ public class yoda : System.Web.UI.Page {
                     strParamSplit = strPar.Split('=');
                     if (strParamSplit.Length > 1)
                     {
-                        if (Operators.CompareString(strParamSplit[0].ToLower(), Enum.GetName(typeof(qsParamName), qsParam), false) == 0)
+                        if (strParamSplit[0].ToLower() == Enum.GetName(typeof(qsParamName), qsParam))
                         {
                             qsValue = strParamSplit[1];
                         }
@@ -320,7 +303,7 @@ public class yoda : System.Web.UI.Page {
             var licInfo = (XLicense.Lic)HttpContext.Current.Application["AppVarName_License"];
             var req = HttpContext.Current.Request;
             var saltKey = req.QueryString["sessionid"];
-            if (Operators.CompareString(saltKey, "", false) > 0)
+            if (!string.IsNullOrEmpty(saltKey))
             {
                 this.SetSaltKeyInResponse = true;
                 this.SaltKey = saltKey;
@@ -334,7 +317,7 @@ public class yoda : System.Web.UI.Page {
             strParams = HelpersNinjaTools.DecryptString(strParams, this.SaltKey);
             this.strParams = Strings.Split(strParams, ";");
             int tmpLangCode;
-            if ((!int.TryParse(GetQsParamValue(qsParamName.lcid), out tmpLangCode)))
+            if (!int.TryParse(GetQsParamValue(qsParamName.lcid), out tmpLangCode))
             {
                 tmpLangCode = _defaultLCID;
             }
@@ -347,16 +330,16 @@ public class yoda : System.Web.UI.Page {
             this.WindowsUser = GetQsParamValue(qsParamName.winuser);
             this.LocalIP = GetQsParamValue(qsParamName.localip);
             this.User = GetQsParamValue(qsParamName.user);
-            // restrict the lenght of these params
-            if ((Operators.CompareString(this.VersionID, "", false) > 0 && this.VersionID.Length > 20))
+            // restrict the length of these params
+            if (this.VersionID != "" && this.VersionID.Length > 20)
             {
                 this.VersionID = this.VersionID.Substring(0, 20);
             }
-            if ((Operators.CompareString(this.LocalIP, "", false) > 0 && this.LocalIP.Length > 20))
+            if (this.LocalIP != "" && this.LocalIP.Length > 20)
             {
                 this.LocalIP = this.LocalIP.Substring(0, 20);
             }
-            if ((Operators.CompareString(this.WindowsUser, "", false) > 0 && this.WindowsUser.Length > 40))
+            if (this.WindowsUser != "" && this.WindowsUser.Length > 40)
             {
                 this.WindowsUser = this.WindowsUser.Substring(0, 40);
             }
