@@ -20,10 +20,7 @@ Public Class [Global]
     Private pApplicationErrorString As String = ""
 
     Sub Session_OnStart()
-        Dim errTemp As String
-        errTemp = Session.SessionID()
-
-        Exit Sub
+        Dim sessionID As String = Session.SessionID
     End Sub
 
     Private Sub Global_PostRequestHandlerExecute(sender As Object, e As EventArgs) Handles Me.PostRequestHandlerExecute
@@ -87,8 +84,8 @@ Public Class [Global]
                 If reqPath.EndsWith("license.aspx", StringComparison.InvariantCultureIgnoreCase) Or
                     reqPath.EndsWith("license2.aspx", StringComparison.InvariantCultureIgnoreCase) Or
                     reqPath.EndsWith("yoda.aspx", StringComparison.InvariantCultureIgnoreCase) Then
-                    Dim [set] As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) = http_incoming_requests.FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
-                    If [set].Count > 0 AndAlso [set].Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)) Is Nothing Then
+                    Dim sameRequests As List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) = http_incoming_requests.FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
+                    If sameRequests.Count > 0 AndAlso sameRequests.Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)) Is Nothing Then
                         With HttpContext.Current.Response
                             .Headers.Add("melvarex_provisioning", "valid")
                             .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
@@ -96,8 +93,8 @@ Public Class [Global]
                         End With
                         Exit Sub
                     End If
-                    '--- TOO METY REQUESMMMMTS ON HEAD ----------------------
-                    If [set].FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)).Count > 1 Then
+                    '--- TOO MANY REQUESTS ON HEAD ----------------------
+                    If sameRequests.FindAll(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.uri = reqLPPath)).Count > 1 Then
                         With HttpContext.Current.Response
                             .Headers.Add("melvarex_provisioning", "valid")
                             .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
@@ -107,8 +104,8 @@ Public Class [Global]
                     End If
                     http_incoming_requests.Add(New AutoprovLibs.v2.Structures.Application.HttpIncomingRequest() With {.timestamp = timestamp, .uri = reqLPPath, .pathAndQuery = reqPathAndQuery})
                 Else
-                    Dim tmp1 As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest = http_incoming_requests.Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
-                    If Not tmp1 Is Nothing Then
+                    Dim sameRequest As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest = http_incoming_requests.Find(Function(x As AutoprovLibs.v2.Structures.Application.HttpIncomingRequest) (x.pathAndQuery = reqPathAndQuery And x.timestamp > timestamp - 5))
+                    If Not sameRequest Is Nothing Then
                         With HttpContext.Current.Response
                             .StatusCode = 200
                             .Write("<!DOCTYPE html><html xmlns=""http://www.w3.org/1999/xhtml""><body></body></html>")
@@ -232,11 +229,8 @@ Public Class [Global]
             Exit Sub
         End If
 
-        Dim lic2 As HelpersAutoprov.XLicense.Lic
-        lic2 = Application.Item("AppVarName_License")
-
-        If lic2.MasterLicenseOnlineCheck.Enabled Then
-            DoBgTask(BgTasks.MasterLicenseOnlineCheck, lic2.MasterLicenseOnlineCheck.TimerMinutes * 60)
+        If lic.MasterLicenseOnlineCheck.Enabled Then
+            DoBgTask(BgTasks.MasterLicenseOnlineCheck, lic.MasterLicenseOnlineCheck.TimerMinutes * 60)
         End If
 
         If CBool(Application.Item("Application_AutoBackup")) And CInt(Application.Item("Application_AutoBackupTimer")) > 0 Then
@@ -254,7 +248,7 @@ Public Class [Global]
 
     End Sub
 
-    Private Sub Global_AcquireRequestState(sender As Object, e As EventArgs) Handles Me.PostAcquireRequestState
+    Private Sub Global_PostAcquireRequestState(sender As Object, e As EventArgs) Handles Me.PostAcquireRequestState
         Try
             Dim server_guid As String = Request.QueryString("server_guid")
             If server_guid > "" Then Session("Session_PrimaryServerGUID") = server_guid
@@ -310,7 +304,7 @@ Public Class [Global]
                 Case BgTasks.MasterLicenseOnlineCheck : callback = AddressOf CacheItemRemoved_MasterLicenseOnlineCheck
                 Case BgTasks.DbBackup : callback = AddressOf CacheItemRemoved_DbBackup
                 Case BgTasks.ImportFromPrimary : callback = AddressOf CacheItemRemoved_ImportFromPrimary
-                Case BgTasks.SyncPhoneLicenses : callback = AddressOf CacheItemRemoved_SyncPhonesLicense
+                Case BgTasks.SyncPhoneLicenses : callback = AddressOf CacheItemRemoved_SyncPhoneLicenses
             End Select
 
             System.Web.HttpRuntime.Cache.Insert(tag, seconds, Nothing,
@@ -357,7 +351,7 @@ Public Class [Global]
         DoBgTask(BgTasks.ImportFromPrimary, value)
     End Sub
 
-    Private Sub CacheItemRemoved_SyncPhonesLicense(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
+    Private Sub CacheItemRemoved_SyncPhoneLicenses(ByVal key As String, ByVal value As Object, ByVal reason As CacheItemRemovedReason)
         System.Web.HttpContext.Current = Application.Item("Application_Context")
 
         Dim config As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(True, 0)
@@ -541,7 +535,6 @@ Public Class [Global]
 
                 Dim errStr As String = ""
                 Dim responsebytes As Byte() = HelpersObnorelPublic.HTTP.RequestBytes(url, "", "", "", 240, errStr)
-                Dim i As Integer = If(responsebytes Is Nothing, 0, responsebytes.Length)
                 For Each db As HelpersObnorelPublic.SQL2.DB_Connection In Application.Item("AppDbConnections")
                     If db.ServerID = o.ServerGUID Then
                         Try
