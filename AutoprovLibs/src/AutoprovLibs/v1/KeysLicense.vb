@@ -115,18 +115,18 @@ Namespace AutoprovLibs.v1
             listFld.Add(New SQL2.FieldValue("PhoneStatus", PhoneStatus))
             listFld.Add(New SQL2.FieldValue("CreatedDate", CreatedDate))
 
-            Return (SQL2.SaveRow(_dbTableLicenseCodesPhoneIds, listFld, "GUID", theGUID, False))
+            Return SQL2.SaveRow(_dbTableLicenseCodesPhoneIds, listFld, "GUID", theGUID, False)
         End Function
 
         Public Function UnregisterTestPhones(ByVal licenseKey As String) As Boolean
             HelpersAutoprov.TraceLog.TraceLogCaller_LicenseKey(licenseKey, "")
-            ' This moves every phone row of the key from status 0 to status 1. Rows with any other
-            ' status are left as they are.
+            ' This moves every phone row of the key from Registered to Unregistered. Rows with any
+            ' other status are left as they are.
             Dim sqlUpdate As String = String.Format("UPDATE {0} SET PhoneStatus={1} WHERE LicenseKey='{2}' AND PhoneStatus={3}",
                                                     _dbTableLicenseCodesPhoneIds,
-                                                    1,
+                                                    CInt(HelpersAutoprov.Enums.PhoneStatus.Unregistered),
                                                     SqlText(licenseKey),
-                                                    0)
+                                                    CInt(HelpersAutoprov.Enums.PhoneStatus.Registered))
             Return SQL2.ExecuteCommand(sqlUpdate)
         End Function
 
@@ -168,7 +168,7 @@ Namespace AutoprovLibs.v1
                                                    ByVal previousLicId As String) As String
 
                 ' Returns "" without querying when the customer number or licId is empty.
-                If customerNumber = "" = True Or licId = "" Then Return ""
+                If customerNumber = "" Or licId = "" Then Return ""
                 Dim tablesFrom As String = ""
                 Dim fldRet As String = ""
                 Dim sqlWhere As New StringBuilder
@@ -405,7 +405,7 @@ Namespace AutoprovLibs.v1
                 ' With a parent tag, a key stored under either the scheme or the parent scheme is
                 ' found. This overload does no phone ID remapping, but it still removes
                 ' duplicates.
-                If parentTagStr = "" = True Then
+                If parentTagStr = "" Then
                     sqlWhere.AppendFormat(" AND SchemeGUID='{0}'", SqlText(schemeGUID))
                 Else
                     sqlWhere.AppendFormat(" AND SchemeGUID IN ('{0}','{1}')", SqlText(schemeGUID), SqlText(parentTagStr))
@@ -517,7 +517,7 @@ Namespace AutoprovLibs.v1
                 ' A new row with a fresh 32-character GUID is written when the phone is unknown or
                 ' its row has a blank GUID. Otherwise the existing row is updated by GUID. Neither
                 ' path checks the license count.
-                If thePhoneID Is Nothing OrElse thePhoneID.GUID = "" = True Then
+                If thePhoneID Is Nothing OrElse thePhoneID.GUID = "" Then
                     Dim guid As String = Common.NewGUID(32)
                     _dtSqlFields.Add(New SQL2.FieldValue("GUID", guid))
                     _dtSqlFields.Add(New SQL2.FieldValue("LicenseKey", activationKey.LicenseKey))
