@@ -31,14 +31,14 @@ public class yoda : System.Web.UI.Page {
         this.Response.Headers.Add("melvarex_provisioning", "valid");
         try
         {
-            var g = (List<AutoprovLibs.v2.Structures.Application.HttpIncomingRequest>)HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests_Page");
+            var incomingRequests = (List<AutoprovLibs.v2.Structures.Application.HttpIncomingRequest>)HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_HTTPIncomingRequests_Page");
             var timestamp = (long)Math.Round(DateAndTime.Now.Ticks / (double)TimeSpan.TicksPerSecond);
-            g.RemoveAll((x) => (x.timestamp) < (timestamp - 60));
+            incomingRequests.RemoveAll(x => x.timestamp < timestamp - 60);
             var pathAndQuery = this.Request.Path + this.Request.Url.Query;
-            var item = g.Find((x) => x.pathAndQuery == pathAndQuery && (x.timestamp) > (timestamp - 3));
+            var item = incomingRequests.Find(x => x.pathAndQuery == pathAndQuery && x.timestamp > timestamp - 3);
             if (item == null)
             {
-                g.Add(new AutoprovLibs.v2.Structures.Application.HttpIncomingRequest { timestamp = timestamp, pathAndQuery = pathAndQuery });
+                incomingRequests.Add(new AutoprovLibs.v2.Structures.Application.HttpIncomingRequest { timestamp = timestamp, pathAndQuery = pathAndQuery });
             } else
             {
                 return;

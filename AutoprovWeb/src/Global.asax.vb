@@ -399,8 +399,8 @@ Public Class [Global]
 
             Try
                 '--- ask the master server whether the customer is enabled
-                Dim tmpReq As New AutoprovLibs.v2017.Structures.MasterXLicenseCheck.MasterRequest() With {.CustomerGUID = lic.customerGUID}
-                Dim byteData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovLibs.v2017.Structures.MasterXLicenseCheck.MasterRequest)(tmpReq, False, "")
+                Dim masterRequest As New AutoprovLibs.v2017.Structures.MasterXLicenseCheck.MasterRequest() With {.CustomerGUID = lic.customerGUID}
+                Dim byteData As Byte() = HelpersObnorelPublic.Data.SerializeObject(Of AutoprovLibs.v2017.Structures.MasterXLicenseCheck.MasterRequest)(masterRequest, False, "")
                 byteData = AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.Bytes2Bytes(byteData)
 
                 Dim buff As Byte() = Nothing
@@ -529,9 +529,9 @@ Public Class [Global]
             Dim updatedDeviceCount As Integer = 0
             Dim purgedDevicesCount As Integer = 0
 
-            Dim ss As String = IIf(lic.enableFallback And lic.serverGUID > "", String.Format("&server_guid={0}", lic.serverGUID), "")
+            Dim serverGuidQuery As String = IIf(lic.enableFallback And lic.serverGUID > "", String.Format("&server_guid={0}", lic.serverGUID), "")
             For Each o As HelpersAutoprov.XLicense.LicPrimaryServer In lic.PrimaryServers
-                Dim url As String = String.Format("{0}{1}?get_dump{2}", o.AutoprovURL, "services.aspx", ss)
+                Dim url As String = String.Format("{0}{1}?get_dump{2}", o.AutoprovURL, "services.aspx", serverGuidQuery)
 
                 Dim errStr As String = ""
                 Dim responsebytes As Byte() = HelpersObnorelPublic.HTTP.RequestBytes(url, "", "", "", 240, errStr)
